@@ -66,11 +66,11 @@ Public Class Form1
             Dim request As FtpWebRequest = FtpWebRequest.Create(SrvFold)
             Dim credential As New NetworkCredential(username, pwd)
             request.Credentials = credential
-            ' True sends NLST, which returns names only; False sends LIST.
+            ' True sends LIST, with details; False sends NLST, which returns names only.
             If ListDetail Then
-                request.Method = "NLST"
-            Else
                 request.Method = "LIST"
+            Else
+                request.Method = "NLST"
             End If
             Dim response As FtpWebResponse = request.GetResponse()
             Dim ftpStream = response.GetResponseStream
@@ -80,9 +80,8 @@ Public Class Form1
             sr.Close()
             sr.Dispose()
             sr = Nothing
-            ' Overwrites the target file; Encoding.ASCII writes any non-ASCII character of a name
-            ' as "?".
-            Dim Wrt As New IO.StreamWriter(SaveListTxt, False, Encoding.ASCII)
+            ' Overwrites the target file, in UTF-8 as the listing was read.
+            Dim Wrt As New IO.StreamWriter(SaveListTxt, False, Encoding.UTF8)
             Wrt.Write(ListStr)
             Wrt.Flush()
             Wrt.Close()
