@@ -4,11 +4,9 @@ Public Class JobTests
     Implements IClassFixture(Of Servers)
 
     Private ReadOnly Srv As Servers
-    Private ReadOnly Local As String = Path.Combine(Path.GetTempPath(), "ycftp-local-" & Guid.NewGuid().ToString("N"))
 
     Public Sub New(ByVal Fixture As Servers)
         Srv = Fixture
-        Directory.CreateDirectory(Local)
     End Sub
 
     Private Function OnServer(ByVal Name As String) As String
@@ -47,8 +45,8 @@ Public Class JobTests
     <InlineData("True")>
     Public Sub UpPutsTheFileOnTheServer(ByVal ShowUI As String)
         Dim Data = Servers.Bytes(70000)
-        File.WriteAllBytes(Path.Combine(Local, "up.bin"), Data)
-        Assert.Equal("文件上传成功", Srv.Job("up", "up" & ShowUI & ".bin", Path.Combine(Local, "up.bin"), "", ShowUI, "", "5000"))
+        File.WriteAllBytes(Path.Combine(Srv.Local, "up.bin"), Data)
+        Assert.Equal("文件上传成功", Srv.Job("up", "up" & ShowUI & ".bin", Path.Combine(Srv.Local, "up.bin"), "", ShowUI, "", "5000"))
         Assert.Equal(Data, File.ReadAllBytes(OnServer("up" & ShowUI & ".bin")))
     End Sub
 
@@ -60,7 +58,7 @@ Public Class JobTests
     Public Sub DownFetchesTheFile(ByVal RunMode As String, ByVal ShowUI As String, ByVal Expected As String)
         Dim Data = Servers.Bytes(40000)
         File.WriteAllBytes(OnServer("down.bin"), Data)
-        Dim Target = Path.Combine(Local, "down" & RunMode & ShowUI & ".bin")
+        Dim Target = Path.Combine(Srv.Local, "down" & RunMode & ShowUI & ".bin")
         Assert.Equal(Expected, Srv.Job("down", "down.bin", Target, "", "", "", RunMode, ShowUI))
         Assert.Equal(Data, File.ReadAllBytes(Target))
     End Sub
@@ -69,7 +67,7 @@ Public Class JobTests
     Public Sub ListWritesNamesOrDetails()
         Directory.CreateDirectory(OnServer("listed"))
         File.WriteAllText(OnServer("listed/报告.txt"), "12345")
-        Dim Target = Path.Combine(Local, "list.txt")
+        Dim Target = Path.Combine(Srv.Local, "list.txt")
         Assert.Equal("当前Ftp目录列举成功", Srv.Job("list", "listed/", "", "", "False", Target))
         Assert.Equal("报告.txt", File.ReadAllText(Target).Trim())
         Assert.Equal("当前Ftp目录列举成功", Srv.Job("list", "listed/", "", "", "True", Target))
@@ -101,14 +99,14 @@ Public Class JobTests
 
     <Fact>
     Public Sub SafedownFetchesTheHttpFile()
-        Dim Target = Path.Combine(Local, "safe.bin")
+        Dim Target = Path.Combine(Srv.Local, "safe.bin")
         Srv.Run("YCMedMain", "safedown", Srv.HttpUrl & "safe.bin", Target)
         Assert.Equal(Srv.HttpFile, File.ReadAllBytes(Target))
     End Sub
 
     <Fact>
     Public Sub DownloadButtonFetchesTheHttpFile()
-        Dim Target = Path.Combine(Local, "button.bin")
+        Dim Target = Path.Combine(Srv.Local, "button.bin")
         Using Window As New YCNetFtpTool.Form1
             Window.TextBox1.Text = Srv.HttpUrl & "button.bin"
             Window.TextBox2.Text = Target
@@ -127,7 +125,7 @@ Public Class JobTests
     <InlineData("down", "missing.bin", "文件下载失败")>
     <InlineData("getS", "missing.bin", "0")>
     Public Sub MissingPathLeavesTheFailureText(ByVal Operation As String, ByVal ServerPath As String, ByVal Expected As String)
-        Dim Target = Path.Combine(Local, Operation & ".out")
+        Dim Target = Path.Combine(Srv.Local, Operation & ".out")
         Assert.Equal(Expected, Srv.Job(Operation, ServerPath, Target, "new", "", Target, "1"))
         Assert.False(File.Exists(Target))
     End Sub

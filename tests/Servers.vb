@@ -5,6 +5,7 @@ Public Class Servers
     Implements IDisposable
 
     Public ReadOnly FtpRoot As String = Path.Combine(Path.GetTempPath(), "ycftp-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly Local As String = FtpRoot & "-local"
     Public ReadOnly FtpUrl As String = "ftp://127.0.0.1:" & Setting("FTP_PORT", "2121") & "/"
     Public ReadOnly HttpUrl As String = "http://127.0.0.1:" & Setting("HTTP_PORT", "8089") & "/"
     Public ReadOnly HttpFile As Byte() = Bytes(30000)
@@ -13,6 +14,7 @@ Public Class Servers
 
     Public Sub New()
         Directory.CreateDirectory(FtpRoot)
+        Directory.CreateDirectory(Local)
         Ftpd = Process.Start("/usr/sbin/vsftpd", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "vsftpd.conf") & " -olisten_port=" & New Uri(FtpUrl).Port & " -oanon_root=" & FtpRoot)
         Http.Prefixes.Add(HttpUrl)
         Http.Start()
@@ -72,5 +74,6 @@ Public Class Servers
         Http.Close()
         Ftpd.Kill()
         Directory.Delete(FtpRoot, True)
+        Directory.Delete(Local, True)
     End Sub
 End Class
