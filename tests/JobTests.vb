@@ -45,8 +45,9 @@ Public Class JobTests
     <InlineData("True")>
     Public Sub UpPutsTheFileOnTheServer(ByVal ShowUI As String)
         Dim Data = Servers.Bytes(70000)
-        File.WriteAllBytes(Path.Combine(Srv.Local, "up.bin"), Data)
-        Assert.Equal("文件上传成功", Srv.Job("up", "up" & ShowUI & ".bin", Path.Combine(Srv.Local, "up.bin"), "", ShowUI, "", "5000"))
+        Dim Source = Path.Combine(Srv.Local, "up.bin")
+        File.WriteAllBytes(Source, Data)
+        Assert.Equal("文件上传成功", Srv.Job("up", "up" & ShowUI & ".bin", Source, "", ShowUI, "", "5000"))
         Assert.Equal(Data, File.ReadAllBytes(OnServer("up" & ShowUI & ".bin")))
     End Sub
 
