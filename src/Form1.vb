@@ -118,8 +118,8 @@ Public Class Form1
             Using remoteStream = DirectCast(response.GetResponseStream, IO.Stream)
                 '文件总大小
                 KeepAlive = False
-                ' The total size comes from a separate SIZE request; KeepAlive False makes
-                ' GetFileSize build a fresh one.
+                ' The total size comes from a separate SIZE request; GetFileSize builds a fresh
+                ' one on every call.
                 Progressbar1.Maximum = GetFileSize(Str_Path, Str_UserName, Str_Password, KeepAlive)
                 Using lcoalStream As New IO.FileStream(Local_Path, IO.FileMode.Create)
 
@@ -130,10 +130,10 @@ Public Class Form1
                         contentLen = remoteStream.Read(buffer, 0, buffer.Length)
                         lcoalStream.Write(buffer, 0, contentLen)
 
-                        ' Value moves in steps of 2048 and is set to Maximum on the last step, so
-                        ' it never goes past Maximum.
+                        ' Value moves by the bytes read and is set to Maximum once fewer than 2048
+                        ' remain, so it never goes past Maximum.
                         If Progressbar1.Maximum > Progressbar1.Value + 2047 Then
-                            Progressbar1.Value += buffer.Length
+                            Progressbar1.Value += contentLen
                         Else
                             Progressbar1.Value = Progressbar1.Maximum
                         End If
@@ -162,13 +162,10 @@ Public Class Form1
 
         Dim uri As String = filename
 
-        ' A new SIZE request is built only when KeepAlive is False or no request exists yet;
-        ' otherwise the stored one is used again.
-        If Not KeepAlive Or MyFtpGetSize Is Nothing Then
-            MyFtpGetSize = CType(System.Net.WebRequest.Create(uri), FtpWebRequest)
-            MyFtpGetSize.Credentials = New NetworkCredential(Str_UserName, Str_Password)
-            MyFtpGetSize.Method = "SIZE"
-        End If
+        ' A sent request cannot be sent again, so each call builds a new SIZE request.
+        MyFtpGetSize = CType(System.Net.WebRequest.Create(uri), FtpWebRequest)
+        MyFtpGetSize.Credentials = New NetworkCredential(Str_UserName, Str_Password)
+        MyFtpGetSize.Method = "SIZE"
 
         response = CType(MyFtpGetSize.GetResponse(), FtpWebResponse)
         ' For a SIZE request, ContentLength holds the remote file size in bytes.
@@ -208,19 +205,22 @@ Public Class Form1
                 request.Credentials = credential
                 request.Method = WebRequestMethods.Ftp.DownloadFile
                 request.UseBinary = True
-                Dim response As FtpWebResponse = request.GetResponse()
-                Dim fileStream = response.GetResponseStream
-                Dim MyFileStream As New System.IO.FileStream(LocFile, IO.FileMode.Create)
-                Do
-                    ' The buffer holds 1025 bytes, but each read asks for at most 1024.
-                    ReadBytes = fileStream.Read(buffer, 0, 1024)
-                    MyFileStream.Write(buffer, 0, ReadBytes)
-                Loop Until ReadBytes <= 0
+                ' Using closes the file and the response also when a read fails.
+                Using response As FtpWebResponse = request.GetResponse()
+                    Dim fileStream = response.GetResponseStream
+                    Using MyFileStream As New System.IO.FileStream(LocFile, IO.FileMode.Create)
+                        Do
+                            ' The buffer holds 1025 bytes, but each read asks for at most 1024.
+                            ReadBytes = fileStream.Read(buffer, 0, 1024)
+                            MyFileStream.Write(buffer, 0, ReadBytes)
+                        Loop Until ReadBytes <= 0
 
-                With MyFileStream
-                    .Close()
-                End With
-                response.Close()
+                        With MyFileStream
+                            .Close()
+                        End With
+                    End Using
+                    response.Close()
+                End Using
                 SaveSetting(AppTitle, "Default", RegKey, "文件下载成功")
             Catch ex As Exception
                 SaveSetting(AppTitle, "Default", RegKey, "文件下载失败")
@@ -259,7 +259,11 @@ Public Class Form1
         Loop While Locfilesize - filesize > 5 And i <= 10
 
         Me.Hide()
-        SaveSetting(AppTitle, "Default", RegKey, "文件上传成功")
+        If Locfilesize - filesize > 5 Then
+            SaveSetting(AppTitle, "Default", RegKey, "文件上传失败")
+        Else
+            SaveSetting(AppTitle, "Default", RegKey, "文件上传成功")
+        End If
     End Function
     Private Function FtpFileDelete(ByVal username As String, ByVal pwd As String, ByVal SrvFile As String, ByVal NewName As String, Optional ByVal Operation As String = "delF", Optional ByRef filesize As Double = 0) As Boolean
         Dim RespSize As Double
@@ -344,8 +348,8 @@ Public Class Form1
                 Dim RunMode As Integer = ComArr(9)
                 On Error Resume Next
                 ShowUI = ComArr(10)
-                ' Clears the result under the section from field 0 before any operation runs.
-                SaveSetting(SubRegKey, "Default", RegKey, "")
+                ' Clears the result, where each operation leaves it, before any operation runs.
+                SaveSetting(AppTitle, "Default", RegKey, "")
                 Select Case Operation
                     Case "safedown"
                         SafeHttpDownFile(FtpSrv, LocFile)
@@ -399,14 +403,20 @@ Public Class Form1
         On Error Resume Next
         HttpWebResponse = HttpWebRequest.GetResponse()
         ' If the first request failed, the WebBrowser loads the URL and waits until it is
-        ' complete, then the request is sent once more.
+        ' complete, then a new request is sent.
         If HttpWebResponse Is Nothing Then
             WB.Navigate(Url)
             Do
                 Application.DoEvents()
             Loop While WB.IsBusy = True Or WB.ReadyState <> WebBrowserReadyState.Complete
             On Error Resume Next
+            HttpWebRequest = WebRequest.Create(Url)
             HttpWebResponse = HttpWebRequest.GetResponse()
+        End If
+        ' No response even then: the download is reported as failed and no file is made.
+        If HttpWebResponse Is Nothing Then
+            SaveSetting(AppTitle, "Default", RegKey, "文件下载失败")
+            Exit Function
         End If
 
         ' Keeps the number and description of the last error raised since On Error Resume Next.
@@ -432,9 +442,9 @@ Public Class Form1
                 Err = "文件大小：" & downsize & vbCrLf & "已经下载：" & downsizecount & vbCrLf & "下载速度：" & CInt(downsizespeed / temp / 1024) & "k/s" & vbCrLf & "下载百分比：" & Math.Round((downsizecount / downsize) * 100, 2) & " %"
                 startTime = Now
                 downsizespeed = 0
-                ' Percentage of the announced size, e.g. 512 of 1024 bytes gives 50.
-                Progressbar1.Value = Math.Round((downsizecount / downsize) * 100, 2)
             End If
+            ' Percentage of the announced size, e.g. 512 of 1024 bytes gives 50.
+            Progressbar1.Value = Math.Round((downsizecount / downsize) * 100, 2)
             Application.DoEvents()
             read = strm.Read(buffer, 0, buffer.Length)
             ' Writes the progress value after every read so the caller can poll it.

@@ -49,6 +49,7 @@ Public Class JobTests
         File.WriteAllBytes(Source, Data)
         Assert.Equal("文件上传成功", Srv.Job("up", "up" & ShowUI & ".bin", Source, "", ShowUI, "", "5000"))
         Assert.Equal(Data, File.ReadAllBytes(OnServer("up" & ShowUI & ".bin")))
+        Assert.Equal("文件上传失败", Srv.Job("up", "missing/up.bin", Source, "", ShowUI, "", "5000"))
     End Sub
 
     ' Field 9 non-zero tries WebClient first; field 10 True goes through the progress window.
@@ -101,7 +102,7 @@ Public Class JobTests
     <Fact>
     Public Sub SafedownFetchesTheHttpFile()
         Dim Target = Path.Combine(Srv.Local, "safe.bin")
-        Srv.Run("YCMedMain", "safedown", Srv.HttpUrl & "safe.bin", Target)
+        Assert.Equal("100", Srv.Run("YCMedMain", "safedown", Srv.HttpUrl & "safe.bin", Target))
         Assert.Equal(Srv.HttpFile, File.ReadAllBytes(Target))
     End Sub
 
