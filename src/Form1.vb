@@ -99,7 +99,7 @@ Public Class Form1
     ''' <param name="Local_Path">本地文件路径</param>
     ''' <param name="Str_UserName">FTP用户名</param>
     ''' <param name="Str_Password">FTP用户密码</param>
-    Public Function VBNetFtpDwonLoadFileProg(ByVal Str_Path As String, ByVal Local_Path As String, ByVal Str_UserName As String, ByVal Str_Password As String)
+    Public Function VBNetFtpDownLoadFileProg(ByVal Str_Path As String, ByVal Local_Path As String, ByVal Str_UserName As String, ByVal Str_Password As String)
         If ShowUI Then
             Me.Text = "文件下载"
             LServFile.Text = "网络文件Url：" + Str_Path
@@ -121,14 +121,14 @@ Public Class Form1
                 ' The total size comes from a separate SIZE request; GetFileSize builds a fresh
                 ' one on every call.
                 Progressbar1.Maximum = GetFileSize(Str_Path, Str_UserName, Str_Password, KeepAlive)
-                Using lcoalStream As New IO.FileStream(Local_Path, IO.FileMode.Create)
+                Using localStream As New IO.FileStream(Local_Path, IO.FileMode.Create)
 
                     Dim bufferSize As Integer = 2 * 1024
                     Dim buffer(bufferSize - 1) As Byte
                     Dim contentLen As Integer = 0
                     Do
                         contentLen = remoteStream.Read(buffer, 0, buffer.Length)
-                        lcoalStream.Write(buffer, 0, contentLen)
+                        localStream.Write(buffer, 0, contentLen)
 
                         ' Value moves by the bytes read and is set to Maximum once fewer than 2048
                         ' remain, so it never goes past Maximum.
@@ -142,8 +142,8 @@ Public Class Form1
                         Application.DoEvents()
                     Loop While contentLen <> 0
                     remoteStream.Close()
-                    lcoalStream.Flush()
-                    lcoalStream.Close()
+                    localStream.Flush()
+                    localStream.Close()
                 End Using
                 remoteStream.Close()
             End Using
@@ -178,7 +178,7 @@ Public Class Form1
         Dim buffer(1024) As Byte
         Dim ReadBytes As Integer
         If ShowUI Then
-            VBNetFtpDwonLoadFileProg(SrvFile, LocFile, username, pwd)
+            VBNetFtpDownLoadFileProg(SrvFile, LocFile, username, pwd)
         Else
             ' Tries WebClient first; on success reports and leaves, on any exception falls through
             ' to the FtpWebRequest download below.
