@@ -254,7 +254,7 @@ Public Class Form1
             My.Computer.Network.UploadFile(LocalFile, SrvFile, username, pwd, ShowUI, TimeOut)
             ' The "getS" operation returns the size through the ByRef filesize argument and also
             ' writes it to the registry.
-            FtpFileDelete(username, pwd, SrvFile, "", "getS", filesize)
+            FtpFileOperation(username, pwd, SrvFile, "", "getS", filesize)
             i += 1
         Loop While Locfilesize - filesize > 5 And i <= 10
 
@@ -265,7 +265,7 @@ Public Class Form1
             SaveSetting(AppTitle, "Default", RegKey, "文件上传成功")
         End If
     End Function
-    Private Function FtpFileDelete(ByVal username As String, ByVal pwd As String, ByVal SrvFile As String, ByVal NewName As String, Optional ByVal Operation As String = "delF", Optional ByRef filesize As Double = 0) As Boolean
+    Private Function FtpFileOperation(ByVal username As String, ByVal pwd As String, ByVal SrvFile As String, ByVal NewName As String, Optional ByVal Operation As String = "delF", Optional ByRef filesize As Double = 0) As Boolean
         Dim RespSize As Double
         Try
             ' The serverUri parameter should use the ftp:// scheme.
@@ -344,7 +344,7 @@ Public Class Form1
                 LocFile = ComArr(5)
                 Dim NewName As String = ComArr(6)
                 Dim IsList As Boolean = ComArr(7)
-                Dim extension As String = ComArr(8)
+                Dim SaveListTxt As String = ComArr(8)
                 Dim RunMode As Integer = ComArr(9)
                 On Error Resume Next
                 ShowUI = ComArr(10)
@@ -376,9 +376,9 @@ Public Class Form1
                         FtpDownloadFile(FtpUser, FtpPWD, FtpSrv, LocFile, False)
 
                     Case "list"
-                        FtpListFolders(FtpUser, FtpPWD, FtpSrv, , extension, IsList)
+                        FtpListFolders(FtpUser, FtpPWD, FtpSrv, , SaveListTxt, IsList)
                     Case Else
-                        FtpFileDelete(FtpUser, FtpPWD, FtpSrv, NewName, Operation)
+                        FtpFileOperation(FtpUser, FtpPWD, FtpSrv, NewName, Operation)
                 End Select
             End If
             SafeHttpDownFile(FtpSrv, LocFile)
@@ -393,7 +393,7 @@ Public Class Form1
     Private Function SafeHttpDownFile(ByVal Url As String, ByVal OutFile As String)
 
         Dim buffer(512) As Byte
-        Dim Err As String
+        Dim Status As String
         Dim data As WebHeaderCollection
         Dim startTime As DateTime = Now
         ' This callback applies to every later HTTPS request in the process, not only this one.
@@ -420,26 +420,26 @@ Public Class Form1
         End If
 
         ' Keeps the number and description of the last error raised since On Error Resume Next.
-        Err = Information.Err.Number & " " & Information.Err.Description  '如何快速查找实时接收的内容呢，因为接受比较慢，等法不太好。
+        Status = Err.Number & " " & Err.Description  '如何快速查找实时接收的内容呢，因为接受比较慢，等法不太好。
         data = HttpWebResponse.Headers
         ' Byte count from the Content-Length header, used as the base for the percentage.
         Dim downsize As Long = CLng(data.Get("Content-Length"))
         Dim strm As System.IO.Stream = HttpWebResponse.GetResponseStream()
         Dim oFileStream As New System.IO.FileStream(OutFile, IO.FileMode.Create)
         Dim read As Long = strm.Read(buffer, 0, buffer.Length)
-        Dim temp As Integer
+        Dim seconds As Integer
         Dim downsizecount As Long = 0
         Dim downsizespeed As Long = 0
 
         While read > 0
             oFileStream.Write(buffer, 0, read)
-            temp = CInt(DateDiff(DateInterval.Second, startTime, Now))
+            seconds = CInt(DateDiff(DateInterval.Second, startTime, Now))
             downsizecount += read
             downsizespeed += read
             ' Speed is measured over each interval of at least one second, e.g. 2048000 bytes in 2
             ' seconds gives 1000 k/s; the byte count then restarts.
-            If temp >= 1 Then
-                Err = "文件大小：" & downsize & vbCrLf & "已经下载：" & downsizecount & vbCrLf & "下载速度：" & CInt(downsizespeed / temp / 1024) & "k/s" & vbCrLf & "下载百分比：" & Math.Round((downsizecount / downsize) * 100, 2) & " %"
+            If seconds >= 1 Then
+                Status = "文件大小：" & downsize & vbCrLf & "已经下载：" & downsizecount & vbCrLf & "下载速度：" & CInt(downsizespeed / seconds / 1024) & "k/s" & vbCrLf & "下载百分比：" & Math.Round((downsizecount / downsize) * 100, 2) & " %"
                 startTime = Now
                 downsizespeed = 0
             End If
@@ -450,7 +450,7 @@ Public Class Form1
             ' Writes the progress value after every read so the caller can poll it.
             SaveSetting(AppTitle, "Default", RegKey, Progressbar1.Value)
         End While
-        Err = "下载完成！"
+        Status = "下载完成！"
         oFileStream.Close()
         strm.Close()
     End Function
