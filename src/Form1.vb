@@ -106,16 +106,16 @@ Public Class Form1
             Me.Show()
         End If
         Dim reqFTP As FtpWebRequest
-        reqFTP = DirectCast(FtpWebRequest.Create(Str_Path), FtpWebRequest)
+        reqFTP = FtpWebRequest.Create(Str_Path)
         ''用户名和密码
         reqFTP.Credentials = New NetworkCredential(Str_UserName, Str_Password)
         ' Closes the control connection once the download ends.
         reqFTP.KeepAlive = False
         reqFTP.UseBinary = True
         reqFTP.Method = WebRequestMethods.Ftp.DownloadFile
-        Using response = DirectCast(reqFTP.GetResponse, FtpWebResponse)
+        Using response As FtpWebResponse = reqFTP.GetResponse
             Progressbar1.Minimum = 0
-            Using remoteStream = DirectCast(response.GetResponseStream, IO.Stream)
+            Using remoteStream = response.GetResponseStream
                 '文件总大小
                 KeepAlive = False
                 ' The total size comes from a separate SIZE request; GetFileSize builds a fresh
@@ -160,14 +160,12 @@ Public Class Form1
         Dim tSize As Long   '接收返回的文件大小
         Dim response As FtpWebResponse
 
-        Dim uri As String = filename
-
         ' A sent request cannot be sent again, so each call builds a new SIZE request.
-        MyFtpGetSize = CType(System.Net.WebRequest.Create(uri), FtpWebRequest)
+        MyFtpGetSize = WebRequest.Create(filename)
         MyFtpGetSize.Credentials = New NetworkCredential(Str_UserName, Str_Password)
         MyFtpGetSize.Method = "SIZE"
 
-        response = CType(MyFtpGetSize.GetResponse(), FtpWebResponse)
+        response = MyFtpGetSize.GetResponse()
         ' For a SIZE request, ContentLength holds the remote file size in bytes.
         tSize = response.ContentLength      '将获取到的长度赋给函数
         response.Close()
@@ -200,7 +198,7 @@ Public Class Form1
             '后台使用FTP协议下载，所以中文用户名下载会报错
             Try
                 ' A malformed address makes New Uri throw, which is reported as a failed download.
-                Dim request As FtpWebRequest = CType(FtpWebRequest.Create(New Uri(SrvFile)), FtpWebRequest)
+                Dim request As FtpWebRequest = FtpWebRequest.Create(New Uri(SrvFile))
                 Dim credential As New NetworkCredential(username, pwd)
                 request.Credentials = credential
                 request.Method = WebRequestMethods.Ftp.DownloadFile
